@@ -11,6 +11,7 @@
         label { display: inline-block; margin: 2px 8px 2px 0; }
         #msg { font-weight: bold; }
         .low { background: #fdd; }
+        @media print { nav, #msg, form, button { display: none; } }
     </style>
 </head>
 <body>
@@ -19,6 +20,7 @@
     </form>
     <nav>
         <a href="#settings">Shop settings</a><a href="#items">Items</a><a href="#suppliers">Suppliers</a><a href="#customers">Customers</a><a href="#expenses">Expenses</a>
+        <a href="#purchase">Purchase entry</a><a href="#purchases">Purchase history</a><a href="#billing">Billing</a><a href="#sales">Sales history</a><a href="#ledger">Customer ledger</a>
     </nav>
     <p id="msg"></p>
 
@@ -83,6 +85,58 @@
         <table id="t-expense"></table>
     </section>
 
+    <section id="purchase">
+        <h2>Purchase entry</h2>
+        <label>Supplier <select id="pur-supplier"></select></label><label>Invoice number <input id="pur-invoice" /></label>
+        <label>Invoice date <input type="date" id="pur-date" /></label>
+        <table id="pur-lines"><tr><th>Item</th><th>Batch</th><th>Expiry</th><th>Quantity</th><th>Rate</th><th>Amount</th></tr></table>
+        <button type="button" onclick="addLine('pur')">Add line</button>
+        <p>Total: <b id="pur-total">0.00</b></p>
+        <button type="button" onclick="savePurchase()">Save purchase</button>
+    </section>
+
+    <section id="purchases">
+        <h2>Purchase history</h2>
+        <table id="t-purchases"></table>
+        <div id="pur-detail"></div>
+    </section>
+
+    <section id="billing">
+        <h2>Billing</h2>
+        <label>Customer <select id="bill-customer" onchange="pickCustomer()"></select></label>
+        <label><input type="checkbox" id="bill-credit" /> Credit sale</label>
+        <label>Name <input id="bill-name" /></label><label>Mobile <input id="bill-mobile" /></label>
+        <label>Date <input type="date" id="bill-date" /></label>
+        <table id="bill-lines"><tr><th>Item</th><th>Quantity</th><th>Rate</th><th>Amount</th><th>In stock</th></tr></table>
+        <button type="button" onclick="addLine('bill')">Add line</button>
+        <p><label>Discount <input type="number" step="0.01" id="bill-discount" value="0" oninput="total('bill')" /></label>
+            Total: <b id="bill-total">0.00</b></p>
+        <button type="button" onclick="saveSale()">Save bill</button>
+    </section>
+
+    <section id="invoice">
+        <div id="inv"></div>
+        <button type="button" onclick="print()">Print</button>
+    </section>
+
+    <section id="sales">
+        <h2>Sales history</h2>
+        <table id="t-sales"></table>
+    </section>
+
+    <section id="ledger">
+        <h2>Customer ledger</h2>
+        <label>Customer <select id="led-customer" onchange="loadLedger()"></select></label>
+        <p id="led-details"></p>
+        <table id="t-ledger"></table>
+        <h3>Receive payment</h3>
+        <div id="f-payment">
+            <label>Amount <input type="number" step="0.01" name="amount" /></label><label>Date <input type="date" name="paymentDate" /></label>
+            <label>Remarks <input name="remarks" /></label>
+        </div>
+        <button type="button" onclick="savePayment()">Save payment</button>
+    </section>
+
     <script>
         // Calls a page method of this page and gives its answer; a {success, message} answer shows its message.
         async function api(method, args) {
@@ -108,12 +162,12 @@
         }
         function field(name, show) { return [name, function (r) { return (show || esc)(r[name]); }]; }
         // A form is a block of named inputs; read gives its values, numbers as numbers and empty non-text values as null.
-        function read(id) {
+        function read(form) {
             var o = {};
-            $(id).querySelectorAll('[name]').forEach(function (e) {
+            (form.querySelectorAll ? form : $(form)).querySelectorAll('[name]').forEach(function (e) {
                 var v = e.type === 'checkbox' ? e.checked : e.value;
-                if (e.type === 'number' || e.type === 'hidden') v = v === '' ? null : Number(v);
-                if (v === '' && e.type !== 'text' && e.tagName !== 'SELECT') v = null;
+                if (e.type === 'number' || e.type === 'hidden' || e.tagName === 'SELECT') v = v === '' ? null : Number(v);
+                if (v === '' && e.type !== 'text') v = null;
                 o[e.name] = v;
             });
             return o;
@@ -171,10 +225,113 @@
         async function saveExpense() { if ((await api('SaveExpense', { expense: read('f-expense') })).success) loadExpenses(); }
         async function delExpense(id) { if (confirm('Delete?')) { await api('DeleteExpense', { expenseId: id }); loadExpenses(); } }
 
+        // Purchase entry and billing: lines of an item each, with the total shown.
+        var initial = { Items: [], Suppliers: [], Customers: [] };
+        function options(list, key, text, blank) {
+            return (blank ? '<option value="">' + blank + '</option>' : '') +
+                list.map(function (x) { return '<option value="' + x[key] + '">' + esc(text(x)) + '</option>'; }).join('');
+        }
+        async function loadInitial() {
+            initial = await api('GetInitialData');
+            $('pur-supplier').innerHTML = options(initial.Suppliers, 'SupplierID', function (x) { return x.SupplierName; });
+            $('bill-customer').innerHTML = options(initial.Customers, 'CustomerID', function (x) { return x.CustomerName; }, 'Walk-in customer');
+            $('led-customer').innerHTML = options(initial.Customers, 'CustomerID', function (x) { return x.CustomerName; }, 'Choose');
+        }
+        function addLine(form) {
+            var row = $(form + '-lines').insertRow();
+            var item = '<select name="ItemID" onchange="pickItem(this)">' + options(initial.Items, 'ItemID', function (x) { return x.ItemName + ' ' + (x.Packing || ''); }, 'Choose') + '</select>';
+            var number = function (name) { return '<input type="number" step="any" name="' + name + '" oninput="total(\'' + form + '\')" />'; };
+            row.className = 'line';
+            row.innerHTML = '<td>' + item + '</td>' + (form === 'pur' ? '<td><input name="BatchNo" /></td><td><input type="date" name="ExpiryDate" /></td>' : '') +
+                '<td>' + number('Quantity') + '</td><td>' + number('Rate') + '</td><td class="amount"></td>' + (form === 'bill' ? '<td class="stock"></td>' : '');
+        }
+        function lines(form) { return Array.prototype.map.call($(form + '-lines').querySelectorAll('.line'), read); }
+        function total(form) {
+            var sum = 0;
+            $(form + '-lines').querySelectorAll('.line').forEach(function (row) {
+                var l = read(row), amount = (l.Quantity || 0) * (l.Rate || 0);
+                row.querySelector('.amount').textContent = money(amount);
+                sum += amount;
+            });
+            $(form + '-total').textContent = money(sum - (form === 'bill' ? Number($('bill-discount').value) : 0));
+        }
+        // A billed item's rate comes from its selling rate, and its stock is shown.
+        async function pickItem(select) {
+            var row = select.closest('tr');
+            if (row.closest('table').id !== 'bill-lines' || !select.value) return;
+            var item = await api('GetItemById', { id: Number(select.value) });
+            row.querySelector('[name=Rate]').value = item.SellingRate;
+            row.querySelector('.stock').textContent = item.CurrentStock;
+            total('bill');
+        }
+        function resetLines(form) { $(form + '-lines').querySelectorAll('.line').forEach(function (r) { r.remove(); }); addLine(form); total(form); }
+        async function savePurchase() {
+            var r = await api('SavePurchase', { purchase: { SupplierID: Number($('pur-supplier').value), InvoiceNumber: $('pur-invoice').value, InvoiceDate: $('pur-date').value, Items: lines('pur') } });
+            if (r.success) { $('pur-invoice').value = ''; resetLines('pur'); }
+        }
+
+        async function loadPurchases() {
+            fill('t-purchases', await api('GetPurchaseHistory'), [field('ID'), field('TransactionDate', date), field('PartyName'), field('InvoiceNum'), field('Amount', money),
+                ['', function (r) { return btn('Details', 'purchaseDetail(' + r.ID + ')') + btn('Delete', 'delPurchase(' + r.ID + ')'); }]]);
+        }
+        async function purchaseDetail(id) {
+            var d = await api('GetPurchaseDetails', { purchaseId: id });
+            $('pur-detail').innerHTML = '<h3>' + esc(d.SupplierName) + ', invoice ' + esc(d.InvoiceNumber) + ' of ' + date(d.InvoiceDate) + ': ' + money(d.TotalAmount) + '</h3><table id="t-pur-items"></table>';
+            fill('t-pur-items', d.Items, [field('ItemName'), field('BatchNo'), field('ExpiryDate', date), field('Quantity'), field('Rate', money)]);
+        }
+        async function delPurchase(id) { if (confirm('Delete this purchase?')) { await api('DeletePurchase', { purchaseId: id }); $('pur-detail').innerHTML = ''; loadPurchases(); } }
+
+        function pickCustomer() {
+            var c = initial.Customers.filter(function (x) { return x.CustomerID == $('bill-customer').value; })[0] || { CustomerName: '', Mobile: '' };
+            $('bill-name').value = c.CustomerName;
+            $('bill-mobile').value = c.Mobile;
+            $('bill-credit').checked = !!c.CustomerID;
+        }
+        async function saveSale() {
+            var customer = $('bill-customer').value;
+            var r = await api('SaveSale', { saleInput: {
+                CustomerID: customer ? Number(customer) : null, IsCreditSale: $('bill-credit').checked, CustomerName: $('bill-name').value, CustomerMobile: $('bill-mobile').value,
+                SaleDate: $('bill-date').value, Items: lines('bill').map(function (l) { return { ItemID: l.ItemID, Quantity: l.Quantity, Rate: l.Rate }; }),
+                DiscountAmount: Number($('bill-discount').value) } });
+            if (r.success) { resetLines('bill'); showInvoice(r.SaleData); }
+        }
+        // The invoice of a sale: the shop, the bill, its rows and totals and the payment QR code.
+        async function showInvoice(sale) {
+            var shop = await api('GetShopSettings');
+            $('inv').innerHTML = '<h2>' + esc(shop.ShopName) + '</h2><p>' + esc(shop.Address) + '<br />Phone ' + esc(shop.Phone) + ' GSTIN ' + esc(shop.GSTIN) + '</p>' +
+                '<p>Bill No. ' + sale.SaleID + ', ' + date(sale.SaleDate) + '<br />' + esc(sale.CustomerName) + ' ' + esc(sale.CustomerMobile) + '</p><table id="t-inv"></table>' +
+                '<p>Sub total ' + money(sale.SubTotal) + '<br />Discount ' + money(sale.DiscountAmount) + '<br /><b>Grand total ' + money(sale.GrandTotal) + '</b></p>' +
+                '<img alt="UPI payment QR code" src="' + sale.PaymentQRCodeBase64 + '" />';
+            fill('t-inv', sale.Items, [field('ItemName'), field('Packing'), field('HSNCode'), field('Quantity'), field('Rate', money), field('Amount', money)]);
+            location.hash = 'invoice';
+        }
+
+        async function loadSales() {
+            fill('t-sales', await api('GetSalesHistory'), [field('ID'), field('TransactionDate', date), field('PartyName'), field('InvoiceNum'), field('Amount', money),
+                ['', function (r) { return btn('Reprint', 'reprint(' + r.ID + ')') + btn('Delete', 'delSale(' + r.ID + ')'); }]]);
+        }
+        async function reprint(id) { showInvoice(await api('GetSaleDetailsForInvoice', { saleId: id })); }
+        async function delSale(id) { if (confirm('Delete this sale?')) { await api('DeleteSale', { saleId: id }); loadSales(); } }
+
+        async function loadLedger() {
+            if (!$('led-customer').value) return;
+            var l = await api('GetCustomerLedger', { customerId: Number($('led-customer').value) });
+            $('led-details').textContent = l.Details.CustomerName + ', ' + l.Details.Mobile + ', ' + l.Details.Address + '. Balance: ' + money(l.Details.CurrentBalance);
+            fill('t-ledger', l.Transactions, [field('TransactionDate', date), field('TransactionType'), field('Amount', money), field('Remarks')]);
+        }
+        async function savePayment() {
+            var p = read('f-payment');
+            p.customerId = Number($('led-customer').value);
+            if ((await api('SaveCustomerPayment', p)).success) { clear_('f-payment'); loadLedger(); }
+        }
+
         // One section at a time, chosen by the address's #name; each loads its data when shown.
         var loaders = {
             settings: loadSettings, items: function () { load('item'); }, suppliers: function () { load('supplier'); },
-            customers: function () { load('customer'); }, expenses: loadExpenses
+            customers: function () { load('customer'); }, expenses: loadExpenses,
+            purchase: function () { loadInitial().then(function () { resetLines('pur'); }); }, purchases: loadPurchases,
+            billing: function () { loadInitial().then(function () { resetLines('bill'); pickCustomer(); }); }, sales: loadSales,
+            ledger: function () { loadInitial().then(loadLedger); }
         };
         function go() {
             var name = location.hash.slice(1) || 'settings';
@@ -183,7 +340,7 @@
             if (loaders[name]) loaders[name]();
         }
         $('exp-from').value = today().slice(0, 8) + '01';
-        $('exp-to').value = $('f-expense').querySelector('[name=ExpenseDate]').value = today();
+        $('exp-to').value = $('f-expense').querySelector('[name=ExpenseDate]').value = $('pur-date').value = $('bill-date').value = today();
         window.onhashchange = go;
         loadSettings();
         go();
