@@ -19,10 +19,19 @@
         <h1>AgroNest <asp:LinkButton ID="btnLogout" runat="server" OnClick="btnLogout_Click">Logout</asp:LinkButton></h1>
     </form>
     <nav>
-        <a href="#settings">Shop settings</a><a href="#items">Items</a><a href="#suppliers">Suppliers</a><a href="#customers">Customers</a><a href="#expenses">Expenses</a>
+        <a href="#dashboard">Dashboard</a><a href="#settings">Shop settings</a><a href="#items">Items</a><a href="#suppliers">Suppliers</a><a href="#customers">Customers</a><a href="#expenses">Expenses</a>
         <a href="#purchase">Purchase entry</a><a href="#purchases">Purchase history</a><a href="#billing">Billing</a><a href="#sales">Sales history</a><a href="#ledger">Customer ledger</a>
+        <a href="#daily">Daily report</a><a href="#monthly">Monthly report</a><a href="#stock">Stock report</a><a href="#expiring">Expiring items</a>
     </nav>
     <p id="msg"></p>
+
+    <section id="dashboard">
+        <h2>Dashboard</h2>
+        <label>Date <input type="date" id="dash-date" onchange="loadDashboard()" /></label>
+        <table id="t-dash"></table>
+        <h3>Sales of the last 7 days</h3><table id="t-weekly"></table>
+        <h3>Top products</h3><table id="t-top"></table>
+    </section>
 
     <section id="settings">
         <h2>Shop settings</h2>
@@ -135,6 +144,34 @@
             <label>Remarks <input name="remarks" /></label>
         </div>
         <button type="button" onclick="savePayment()">Save payment</button>
+    </section>
+
+    <section id="daily">
+        <h2>Daily report</h2>
+        <label>Date <input type="date" id="day-date" onchange="loadDaily()" /></label>
+        <table id="t-day"></table>
+        <h3>Sales</h3><table id="t-day-sales"></table>
+        <h3>Purchases</h3><table id="t-day-purchases"></table>
+    </section>
+
+    <section id="monthly">
+        <h2>Monthly report</h2>
+        <label>Month <input type="month" id="month" onchange="loadMonthly()" /></label>
+        <table id="t-month"></table>
+        <h3>Top items by value</h3><table id="t-month-value"></table>
+        <h3>Top items by quantity</h3><table id="t-month-qty"></table>
+        <h3>Daily summary</h3><table id="t-month-days"></table>
+    </section>
+
+    <section id="stock">
+        <h2>Stock report</h2>
+        <p>Rows at or under the item's minimum stock level are marked.</p>
+        <table id="t-stock"></table>
+    </section>
+
+    <section id="expiring">
+        <h2>Expiring items</h2>
+        <table id="t-expiring"></table>
     </section>
 
     <script>
@@ -325,22 +362,52 @@
             if ((await api('SaveCustomerPayment', p)).success) { clear_('f-payment'); loadLedger(); }
         }
 
+        // Dashboard and reports.
+        function figures(id, data, list) { fill(id, list, [['Figure', function (f) { return f[0]; }], ['Value', function (f) { return f[1](data[f[0]]); }]]); }
+        async function loadDashboard() {
+            var d = await api('GetDashboardData', { selectedDate: $('dash-date').value });
+            figures('t-dash', d, [['TodaySales', money], ['TodayProfit', money], ['LowStockItems', esc], ['TotalProducts', esc], ['ExpiringItemsCount', esc]]);
+            fill('t-weekly', d.WeeklySales, [field('Key'), field('Value', money)]);
+            fill('t-top', d.TopProducts, [field('Key'), field('Value')]);
+        }
+        var historyCols = [field('ID'), field('TransactionDate', date), field('PartyName'), field('InvoiceNum'), field('Amount', money)];
+        async function loadDaily() {
+            var d = await api('GetDailyReportData', { reportDate: $('day-date').value });
+            figures('t-day', d, [['TotalSales', money], ['TotalProfit', money]]);
+            fill('t-day-sales', d.SalesTransactions, historyCols);
+            fill('t-day-purchases', d.PurchaseTransactions, historyCols);
+        }
+        async function loadMonthly() {
+            var m = await api('GetMonthlyReportData', { reportMonth: $('month').value });
+            figures('t-month', m, [['TotalSales', money], ['TotalPurchases', money], ['TotalExpenses', money], ['GrossProfit', money], ['NetProfit', money]]);
+            fill('t-month-value', m.TopSellingItemsByValue, [field('Key'), field('Value', money)]);
+            fill('t-month-qty', m.TopSellingItemsByQuantity, [field('Key'), field('Value')]);
+            fill('t-month-days', m.DailySummaries, [field('SummaryDate', date), field('TotalSales', money), field('TotalPurchases', money), field('TotalProfit', money)]);
+        }
+        var stockCols = [field('ItemName'), field('Packing'), field('Company'), field('BatchNo'), field('ExpiryDate', date), field('CurrentStock')];
+        async function loadStock() {
+            fill('t-stock', await api('GetStockReport'), stockCols, function (r) { return r.CurrentStock <= r.MinStockLevel ? 'low' : ''; });
+        }
+        async function loadExpiring() { fill('t-expiring', await api('GetExpiringItems'), stockCols); }
+
         // One section at a time, chosen by the address's #name; each loads its data when shown.
         var loaders = {
             settings: loadSettings, items: function () { load('item'); }, suppliers: function () { load('supplier'); },
             customers: function () { load('customer'); }, expenses: loadExpenses,
             purchase: function () { loadInitial().then(function () { resetLines('pur'); }); }, purchases: loadPurchases,
             billing: function () { loadInitial().then(function () { resetLines('bill'); pickCustomer(); }); }, sales: loadSales,
-            ledger: function () { loadInitial().then(loadLedger); }
+            ledger: function () { loadInitial().then(loadLedger); },
+            dashboard: loadDashboard, daily: loadDaily, monthly: loadMonthly, stock: loadStock, expiring: loadExpiring
         };
         function go() {
-            var name = location.hash.slice(1) || 'settings';
+            var name = location.hash.slice(1) || 'dashboard';
             document.querySelectorAll('body > section').forEach(function (s) { s.hidden = s.id !== name; });
             note('');
             if (loaders[name]) loaders[name]();
         }
         $('exp-from').value = today().slice(0, 8) + '01';
-        $('exp-to').value = $('f-expense').querySelector('[name=ExpenseDate]').value = $('pur-date').value = $('bill-date').value = today();
+        $('exp-to').value = $('f-expense').querySelector('[name=ExpenseDate]').value = $('pur-date').value = $('bill-date').value = $('dash-date').value = $('day-date').value = today();
+        $('month').value = today().slice(0, 7);
         window.onhashchange = go;
         loadSettings();
         go();

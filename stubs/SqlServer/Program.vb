@@ -383,7 +383,7 @@ Class Tokens
                 Dim column = i
                 scales(i) = CByte(If(schema(i).NumericScale, rows.Select(Function(r) If(TypeOf r(column) Is Decimal, (Decimal.GetBits(CDec(r(column)))(3) >> 16) And &HFF, 0)).DefaultIfEmpty(0).Max()))
                 kinds(i) = "m"c : Byte1(&H6A) : Byte1(17) : Byte1(38) : Byte1(scales(i))
-            ElseIf kind Is GetType(DateTime) AndAlso results.GetDataTypeName(i) = "date" Then
+            ElseIf kind Is GetType(DateOnly) Then
                 kinds(i) = "d"c : Byte1(&H28)
             ElseIf kind Is GetType(DateTime) Then
                 kinds(i) = "t"c : Byte1(&H6F) : Byte1(8)
@@ -419,8 +419,7 @@ Class Tokens
                 Byte1(17) : Byte1(If(number < 0, 0, 1)) : Bytes(digits)
             Case "d"c
                 If isNull Then Byte1(0) : Return
-                Dim days = CInt(CDate(value).Date.Ticks \ TimeSpan.TicksPerDay)
-                Byte1(3) : Bytes(BitConverter.GetBytes(days).Take(3).ToArray())
+                Byte1(3) : Bytes(BitConverter.GetBytes(CType(value, DateOnly).DayNumber).Take(3).ToArray())
             Case "t"c
                 If isNull Then Byte1(0) : Return
                 Dim moment = CDate(value)
