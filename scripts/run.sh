@@ -30,8 +30,7 @@ stop() {
 start() {
     [ "$mode" = test ] && rm -rf "$run"
     mkdir -p "$run/nginx" "$run/log"
-    # PostgreSQL runs as user postgres, which must reach its folder.
-    pgdata=$run/pg
+    # PostgreSQL runs as user postgres, which must reach its folder ($run/pg by default).
     runuser -u postgres -- test -x "$run" || pgdata=$(mktemp -d /tmp/agronest-pg.XXXXXX)
     mkdir -p "$pgdata" && chown postgres "$pgdata" && chmod 700 "$pgdata"
     [ -f "$pgdata/PG_VERSION" ] || runuser -u postgres -- "$pgbin/initdb" -D "$pgdata" -A trust -U postgres >/dev/null
