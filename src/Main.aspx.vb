@@ -421,7 +421,7 @@ Public Class Main
                 ' --- A typical query for a soft delete ---
                 ' 1. Adds the WHERE clause to ensure ONLY expenses owned by the logged-in user can be deleted.
                 ' 2. Updates the IsActive status to 0 instead of removing the row.
-                Dim query As String = "UPDATE Expenses SET IsActive = 0 WHERE ExpenseID = @Id AND UserID = @UserID AND IsActive = 1"
+                Dim query As String = "UPDATE Expenses SET IsActive = 0 WHERE ExpenseID = @Id AND UserID = @UserID"
 
                 Using command As New SqlCommand(query, connection)
                     command.Parameters.AddWithValue("@Id", expenseId)

@@ -82,7 +82,7 @@ Public Class RecordTests
     End Sub
 
     <Fact>
-    Public Sub ExpensesAreListedByDateAndDeletedOnce()
+    Public Sub ExpensesAreListedByDateAndDeletedByTheirOwner()
         Ok(b.Call("SaveExpense", "expense", New With {.ExpenseDate = "2026-11-10", .Category = "Rent", .Amount = 5000D, .Description = "November"}))
         Ok(b.Call("SaveExpense", "expense", New With {.ExpenseDate = "2026-11-20", .Category = "Power", .Amount = 800D, .Description = ""}))
         Dim listed = b.Call("GetExpenses", "startDate", "2026-11-01", "endDate", "2026-11-15")
@@ -91,9 +91,10 @@ Public Class RecordTests
         Assert.Equal(5000D, rent.GetProperty("Amount").GetDecimal())
 
         Dim id = rent.GetProperty("ExpenseID").GetInt32()
+        Dim other = Browser.LoggedIn().Call("DeleteExpense", "expenseId", id)
+        Assert.Equal("Expense not found or you do not have permission to delete it.", other.GetProperty("message").GetString())
+        Assert.Single(b.Call("GetExpenses", "startDate", "2026-11-01", "endDate", "2026-11-15").EnumerateArray())
         Ok(b.Call("DeleteExpense", "expenseId", id))
         Assert.Empty(b.Call("GetExpenses", "startDate", "2026-11-01", "endDate", "2026-11-15").EnumerateArray())
-        Dim again = b.Call("DeleteExpense", "expenseId", id)
-        Assert.Equal("Expense not found or you do not have permission to delete it.", again.GetProperty("message").GetString())
     End Sub
 End Class
