@@ -169,9 +169,8 @@ Public Class Login
         Dim fromName = ConfigurationManager.AppSettings("MailFromName")
         Dim enableSsl = Boolean.Parse(ConfigurationManager.AppSettings("EnableSsl"))
 
-        ' Construct the reset link
-        Dim currentRequest = HttpContext.Current.Request
-        Dim appUrl = String.Format("{0}://{1}{2}", currentRequest.Url.Scheme, currentRequest.Url.Authority, Page.ResolveUrl("~/ResetPassword.aspx"))
+        ' Construct the reset link on the site's address from Web.config, not on the request's Host header
+        Dim appUrl = String.Format("{0}{1}", ConfigurationManager.AppSettings("SiteUrl"), Page.ResolveUrl("~/ResetPassword.aspx"))
         Dim resetLink As String = String.Format("{0}?token={1}", appUrl, token)
 
         ' Build the email message
@@ -184,13 +183,15 @@ Public Class Login
                          $"<p>Thanks,<br/>The AgroNest Team</p>"
 
         ' Send the email
-        Dim client As New SmtpClient(smtpHost, smtpPort)
-        client.Credentials = New NetworkCredential(mailUser, mailPass)
-        client.EnableSsl = enableSsl
+        Using client As New SmtpClient(smtpHost, smtpPort)
+            client.Credentials = New NetworkCredential(mailUser, mailPass)
+            client.EnableSsl = enableSsl
 
-        Dim msg As New MailMessage(mailUser, toEmail, subject, body)
-        msg.IsBodyHtml = True
-        client.Send(msg)
+            Using msg As New MailMessage(mailUser, toEmail, subject, body)
+                msg.IsBodyHtml = True
+                client.Send(msg)
+            End Using
+        End Using
     End Sub
 
 End Class

@@ -22,9 +22,11 @@ Public Class AccountTests
     Public Sub ResetPasswordThroughMailedLink()
         Dim name As String = Nothing
         Browser.LoggedIn(name)
-        Dim b = New Browser().Get("Login.aspx")
+        ' Asked for through another name of this machine, the link is still on the site's own address.
+        Dim b = New Browser(Browser.BaseUrl.Replace("127.0.0.1", "localhost")).Get("Login.aspx")
         b.Post("Login.aspx", "btnReset", "txtForgotEmail", name & "@example.com")
         Dim link = MailedLink(name & "@example.com")
+        Assert.StartsWith(Browser.BaseUrl & "ResetPassword.aspx?token=", link)
 
         b.Get(link)
         b.Post(link, "btnUpdatePassword", "txtNewPassword", "a", "txtConfirmPassword", "b")
@@ -48,13 +50,13 @@ Public Class AccountTests
         Assert.Contains("Login.aspx", b.Get("Main.aspx").Url)
     End Sub
 
-    ' The reset link in the mail that the mail server keeps for this address.
+    ' The whole reset link in the mail that the mail server keeps for this address.
     Private Shared Function MailedLink(address As String) As String
         Dim folder = Path.Combine(Environment.GetEnvironmentVariable("AGRONEST_MAIL"), "new")
         For attempt = 1 To 50
             For Each file In If(Directory.Exists(folder), Directory.GetFiles(folder), {})
                 Dim text = IO.File.ReadAllText(file)
-                Dim m = Regex.Match(text, "ResetPassword\.aspx\?token=[0-9a-f-]{36}")
+                Dim m = Regex.Match(text, "http://[^/]+/ResetPassword\.aspx\?token=[0-9a-f-]{36}")
                 If text.Contains(address) AndAlso m.Success Then Return m.Value
             Next
             Threading.Thread.Sleep(100)

@@ -7,7 +7,12 @@ Imports System.Text.RegularExpressions
 ' A browser of the running site: keeps its cookies, follows redirects, posts Web Forms back and calls Main.aspx's page methods.
 Public Class Browser
     Public Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("AGRONEST_URL"), "http://127.0.0.1:8080/")
-    Private ReadOnly client As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer()}) With {.BaseAddress = New Uri(BaseUrl)}
+    Private ReadOnly client As HttpClient
+
+    ' A browser of the site at BaseUrl, or at another address of the same site.
+    Public Sub New(Optional address As String = Nothing)
+        client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer()}) With {.BaseAddress = New Uri(If(address, BaseUrl))}
+    End Sub
 
     Public Property Html As String
     Public Property Url As String
