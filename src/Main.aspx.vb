@@ -192,10 +192,14 @@ Public Class Main
                             End Using
                             qtyToDeduct -= qtyFromThisBatch
                         Next
+                        ' Lines of the same item together may need more than the stock checked line by line
+                        If qtyToDeduct > 0 Then
+                            Throw New Exception($"Not enough stock for item ID {item.ItemID}. Available: {item.Quantity - qtyToDeduct}, Required: {item.Quantity}")
+                        End If
                     Next
 
                     ' --- GENERATE FINAL PAYMENT QR CODE ---
-                    Dim upiPaymentString As String = $"upi://pay?pa={shopUpiId}&pn={shopName}&am={grandTotal.ToString("F2")}&cu=INR&tn=BillNo{newSaleID}"
+                    Dim upiPaymentString As String = $"upi://pay?pa={shopUpiId}&pn={Uri.EscapeDataString(shopName)}&am={grandTotal.ToString("F2")}&cu=INR&tn=BillNo{newSaleID}"
                     Dim qrGenerator As New QRCodeGenerator()
                     Dim qrCodeData = qrGenerator.CreateQrCode(upiPaymentString, QRCodeGenerator.ECCLevel.Q)
                     Dim pngQrCode = New PngByteQRCode(qrCodeData)
@@ -1525,7 +1529,7 @@ Public Class Main
         Dim shop As ShopSettings = GetShopSettings()
         Dim shopUpiId As String = If(String.IsNullOrEmpty(shop.UPI_ID), "your-upi-id@okaxis", shop.UPI_ID)
         Dim shopName As String = If(String.IsNullOrEmpty(shop.ShopName), "AgroNest", shop.ShopName)
-        Dim upiPaymentString As String = $"upi://pay?pa={shopUpiId}&pn={shopName}&am={invoice.GrandTotal.ToString("F2")}&cu=INR&tn=BillNo{invoice.SaleID}"
+        Dim upiPaymentString As String = $"upi://pay?pa={shopUpiId}&pn={Uri.EscapeDataString(shopName)}&am={invoice.GrandTotal.ToString("F2")}&cu=INR&tn=BillNo{invoice.SaleID}"
 
         Dim qrGenerator As New QRCodeGenerator()
         Dim qrCodeData = qrGenerator.CreateQrCode(upiPaymentString, QRCodeGenerator.ECCLevel.Q)
@@ -1552,6 +1556,12 @@ Public Class Main
                     If saleExists Is Nothing Then
                         Return New With {.success = False, .message = "You do not have permission to delete this sale."}
                     End If
+
+                    ' Take a credit sale's charge off the customer's balance and ledger.
+                    Using reverseCmd As New SqlCommand("UPDATE Customers SET CurrentBalance = CurrentBalance - ct.Amount FROM CustomerTransactions ct WHERE ct.CustomerID = Customers.CustomerID AND ct.SaleID = @Id; DELETE FROM CustomerTransactions WHERE SaleID = @Id", connection, transaction)
+                        reverseCmd.Parameters.AddWithValue("@Id", saleId)
+                        reverseCmd.ExecuteNonQuery()
+                    End Using
 
                     ' Simply delete the parent sale record. SaleItems will be deleted by cascade.
                     Using deleteSaleCmd As New SqlCommand("DELETE FROM Sales WHERE SaleID = @Id", connection, transaction)

@@ -53,6 +53,10 @@ Public Class TradeTests
 
         Dim refused = Shop.Sale(b, item, 6, 100D, 0D)
         Assert.StartsWith($"Error: Not enough stock for item ID {item}", refused.GetProperty("message").GetString())
+        ' The same item on two lines of one bill is refused when the lines together need more than the stock.
+        Dim lines = {New With {.ItemID = item, .Quantity = 5, .Rate = 100D}, New With {.ItemID = item, .Quantity = 1, .Rate = 100D}}
+        refused = b.Call("SaveSale", "saleInput", New With {.CustomerName = "Walk-in", .SaleDate = Shop.Today, .Items = lines, .DiscountAmount = 0D})
+        Assert.StartsWith($"Error: Not enough stock for item ID {item}", refused.GetProperty("message").GetString())
         Assert.Equal(5, Stock()("B-LATE"))
         Assert.Single(b.Call("GetSalesHistory").EnumerateArray())
     End Sub
@@ -72,6 +76,12 @@ Public Class TradeTests
         Assert.Equal($"Bill No. {saleId}", sold.GetProperty("Remarks").GetString())
         Assert.Equal(200D, sold.GetProperty("Amount").GetDecimal())
         Assert.Equal(75D, rows.Single(Function(r) r.GetProperty("TransactionType").GetString() = "Payment").GetProperty("Amount").GetDecimal())
+
+        ' Deleting the credit sale takes its charge off the customer's balance and ledger.
+        Assert.True(b.Call("DeleteSale", "saleId", saleId).GetProperty("success").GetBoolean())
+        ledger = b.Call("GetCustomerLedger", "customerId", customer)
+        Assert.Equal(-75D, ledger.GetProperty("Details").GetProperty("CurrentBalance").GetDecimal())
+        Assert.Equal("Payment", Assert.Single(ledger.GetProperty("Transactions").EnumerateArray()).GetProperty("TransactionType").GetString())
     End Sub
 
     <Fact>
