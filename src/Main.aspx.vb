@@ -100,7 +100,7 @@ Public Class Main
                     End Using
 
 
-                    ' *** Handle Credit Sale to Customer's Ledger ***
+                    ' Handle Credit Sale to Customer's Ledger
                     If saleInput.IsCreditSale AndAlso saleInput.CustomerID.HasValue Then
                         ' 1. Update customer's balance
                         Using balanceCommand As New SqlCommand("UPDATE Customers SET CurrentBalance = CurrentBalance + @Amount WHERE CustomerID = @CustID AND UserID = @UserID", connection, transaction)
@@ -237,7 +237,6 @@ Public Class Main
     Public Shared Function GetShopSettings() As ShopSettings
         Dim settings As New ShopSettings()
         Using connection As New SqlConnection(ConString)
-            ' Query includes ThemeImageURL
             Using command As New SqlCommand("SELECT ShopName, Address, Phone, Email, GSTIN, UPI_ID, ThemeImageURL FROM ShopSettings WHERE UserID = @UserID", connection)
                 command.Parameters.AddWithValue("@UserID", CurrentUserID)
                 connection.Open()
@@ -260,7 +259,6 @@ Public Class Main
     Public Shared Function SaveShopSettings(settings As ShopSettings) As Object
         Try
             Using connection As New SqlConnection(ConString)
-                ' MERGE statement includes ThemeImageURL
                 Dim query As String = "
                     MERGE ShopSettings AS Target
                     USING (SELECT @UserID AS UserID) AS Source
@@ -636,7 +634,6 @@ Public Class Main
         Using connection As New SqlConnection(ConString)
             connection.Open()
 
-            ' --- Strict type matching for all parameters ---
             Dim kpiQuery As String = "DECLARE @StartDate DATE = @pStartDate, @EndDate DATE = @pEndDate, @EndDatePlusOne DATE = DATEADD(day, 1, @pEndDate), " _
                                & "@UID INT = @pUserID; " _
                                & "SELECT " _
@@ -661,7 +658,6 @@ Public Class Main
                 End Using
             End Using
 
-            ' MUST be a decimal to hold currency values correctly.
             reportData.TopSellingItemsByValue = New List(Of KeyValuePair(Of String, Decimal))()
             Dim topValueQuery As String = "SELECT TOP 5 i.ItemName, SUM(si.Quantity * si.SellingRate) as TotalValue " _
                                     & "FROM SaleItems si " _
@@ -681,7 +677,6 @@ Public Class Main
             End Using
 
 
-            ' MUST be an integer to hold a count correctly.
             reportData.TopSellingItemsByQuantity = New List(Of KeyValuePair(Of String, Integer))()
             Dim topQtyQuery As String = "SELECT TOP 5 i.ItemName, SUM(si.Quantity) as TotalQuantity " _
                                     & "FROM SaleItems si " _
@@ -700,7 +695,7 @@ Public Class Main
                 End Using
             End Using
 
-            ' 3. Get daily summary for the chart and table
+            ' Get daily summary for the chart and table
             reportData.DailySummaries = New List(Of DailySummary)()
             Dim dailyQuery As String = "SELECT T.TxnDate, " _
                                     & "ISNULL(SUM(T.Sales), 0) as DailySales, " _
